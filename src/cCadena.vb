@@ -2,6 +2,12 @@ Imports System.Globalization
 Imports System.Text
 Class cCadena
 
+    Shared Sub New()
+        ' .NET has the ANSI code pages that GetBytesFromString and GetStringFromBytes use only
+        ' once this provider is registered.
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     Public Function ASCIItoHEX(ByVal sAsciiData As String, Optional ByVal sSeparador As String = "") As String
 
 
