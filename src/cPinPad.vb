@@ -1,5 +1,5 @@
 Imports System.IO.Ports
-Imports System.Threading
+Imports Thread = System.Threading.Thread
 Public Class cPinPad
     '-------------------------
     ' VARIABLES
@@ -789,7 +789,7 @@ L1:
     ' Fecha          Nombre                    Soporte      Descripcion
     '-------------------------------------------------------------------------------------------------------------
     Private Function CancelarSESION() As Boolean
-        Dim TimeProc As Single, Comando As String, Resp As String
+        Dim TimeProc As Single, Comando As String = "", Resp As String
         On Error GoTo L1
         CancelarSESION = False
         Thread.Sleep(100)
@@ -846,7 +846,7 @@ L1:
     ' Fecha          Nombre                    Soporte      Descripcion
     '-------------------------------------------------------------------------------------------------------------
     Private Function CancelarLeerBANDA() As Boolean
-        Dim TimeProc As Single, Resp As String, Comando As String
+        Dim TimeProc As Single, Resp As String, Comando As String = ""
         On Error GoTo L1
         CancelarLeerBANDA = False
 
@@ -1203,7 +1203,7 @@ L1:
     Private Function LeerTextoPuerto() As String
         Dim Longitud As Integer, Mensaje() As Byte
         Longitud = SPort.BytesToRead
-        ReDim Mensaje(Longitud) ' Longitud + 1 <- Funciona en barcode.
+        ReDim Mensaje(Longitud - 1)
         SPort.Read(Mensaje, 0, Longitud)
         LeerTextoPuerto = objCadena.GetStringFromBytes(Mensaje)
     End Function

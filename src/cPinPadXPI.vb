@@ -1,6 +1,6 @@
 Option Explicit On
 Imports System.IO.Ports
-Imports System.Threading
+Imports Thread = System.Threading.Thread
 Public Class cPinPadXPI
 
     Private objPPEst As New PinPad.cPPEstandar
@@ -1518,8 +1518,8 @@ L2:
 
     Public Function IngresarPIN(ByVal NroTarjeta As String, ByVal ClaveTrabajo As String, ByVal Mensaje1 As String, ByVal Mensaje2 As String, _
           ByRef NroPIN As String, ByRef KeySerialNumber As String) As Boolean
-
-
+        Dim PPSerialNumber As String = ""
+        Return IngresarPINV2(NroTarjeta, ClaveTrabajo, Mensaje1, Mensaje2, NroPIN, KeySerialNumber, PPSerialNumber)
     End Function
 
 
@@ -2287,7 +2287,7 @@ L1:
         Dim Serial() As Byte
 
         nBytesBuffer = SPort.BytesToRead
-        ReDim Serial(nBytesBuffer)
+        ReDim Serial(nBytesBuffer - 1)
         Call SPort.Read(Serial, 0, nBytesBuffer)
         Return objCadena.GetStringFromBytes(Serial)
     End Function
