@@ -1376,6 +1376,7 @@ L1:
         End If
 
         Call CerrarPuerto()
+        bConectado = False
         Return bResp
 
 L2:
