@@ -91,7 +91,7 @@ Public Class cTagIDTests
     <InlineData("01", "")>
     Public Sub CargarTAGS95_TomaElSerialSoloConEstado00(ByVal sEstado As String, ByVal sSerial As String)
         Dim oTag As New cTagID
-        oTag.CargarTAGS95(Trama(sEstado & Space(44) & "PP123456".PadRight(16) & Space(30)))
+        oTag.CargarTAGS95(Trama(sEstado & New String("0"c, 44) & "PP123456".PadRight(16) & New String("0"c, 30)))
         Assert.Equal(sSerial, oTag.IFDSerialNumber)
     End Sub
 
