@@ -296,9 +296,11 @@ Public Class cPinPadSimulado
                 Responder("I020")
             Case "C20"
                 Dim sTag As String = Etiqueta(Mid(sTexto, 6))
-                Responder("C20" & If(oTags.ContainsKey(sTag), "00" & (oTags(sTag).Length \ 2).ToString("000") & oTags(sTag), "02000"))
+                ' C20 and C21 carry the function code 01 before the tag.
+                Responder("C20" & If(Mid(sTexto, 4, 2) = "01" AndAlso oTags.ContainsKey(sTag), "00" & (oTags(sTag).Length \ 2).ToString("000") & oTags(sTag), "02000"))
             Case "C19", "C21"
-                Responder(sComando & If(GrabarTag(Mid(sTexto, If(sComando = "C19", 4, 6))), "00", "02"))
+                Dim bGrabado As Boolean = If(sComando = "C19", GrabarTag(Mid(sTexto, 4)), Mid(sTexto, 4, 2) = "01" AndAlso GrabarTag(Mid(sTexto, 6)))
+                Responder(sComando & If(bGrabado, "00", "02"))
             Case "C25"
                 ' An APPLICATION BLOCK command (84 1E) in the issuer's script blocks the card.
                 If Text.RegularExpressions.Regex.IsMatch(sTexto.ToUpperInvariant(), "86[0-9A-F]{2}841E") Then bBloqueada = True
