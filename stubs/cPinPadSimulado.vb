@@ -276,6 +276,7 @@ Public Class cPinPadSimulado
             Case "S68"
                 Responder(If(TeclaCancelar, "02", If(Cadena Is Nothing, Nothing, "00" & Cadena)))
             Case "S95"
+                ' Status 00 and the serial at 48 to 63; the other status fields are not rebuilt.
                 Responder("00" & Space(44) & Left(Serie, 16).PadRight(16) & Space(30))
             Case "Z62"
                 Dim sClave As String = Mid(sTexto, sTexto.IndexOf(FS) + 2)
@@ -324,6 +325,7 @@ Public Class cPinPadSimulado
                     Return
                 End If
                 bARQC = True
+                ' The pad's signature flag and authentication status (the two C2) are not rebuilt.
                 Dim sLista As String = Valor(Mid(sTexto, 6), "E1")
                 Responder(RespuestaEMV("C33", "00", Tlv("C2", "00") & Tlv("C2", "00") & Tlvs({"95", "9B", "9F27", "8A", "9F26", "9F36"}) & Tlv("E2", AHex(Tlvs(Etiquetas(sLista))))))
             Case "C34"
