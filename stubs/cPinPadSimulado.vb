@@ -326,8 +326,7 @@ Public Class cPinPadSimulado
                 End If
                 bARQC = True
                 ' The pad's signature flag and authentication status (the two C2) are not rebuilt.
-                Dim sLista As String = Valor(Mid(sTexto, 6), "E1")
-                Responder(RespuestaEMV("C33", "00", Tlv("C2", "00") & Tlv("C2", "00") & Tlvs({"95", "9B", "9F27", "8A", "9F26", "9F36"}) & Tlv("E2", AHex(Tlvs(Etiquetas(sLista))))))
+                Responder(RespuestaEMV("C33", "00", Tlv("C2", "00") & Tlv("C2", "00") & Tlvs({"95", "9B", "9F27", "8A", "9F26", "9F36"}) & PlantillaPedida(sTexto)))
             Case "C34"
                 ' The host's answer completes the transaction the chip started with C32.
                 If Not ChipEnLector() Then
@@ -341,7 +340,7 @@ Public Class cPinPadSimulado
                     Responder(RespuestaEMV("C34", "00", ""))
                 End If
             Case "C36"
-                Responder(RespuestaEMV("C36", "00", Tlv("E2", AHex(Tlvs(Etiquetas(Valor(Mid(sTexto, 6), "E1")))))))
+                Responder(RespuestaEMV("C36", "00", PlantillaPedida(sTexto)))
             Case Else
                 ' S0020, S14 and the other commands without a reply frame.
                 Escribir(ACK)
@@ -391,6 +390,11 @@ Public Class cPinPadSimulado
         For Each sTag As String In aTags
             If oTags.ContainsKey(sTag) Then Tlvs &= Tlv(sTag, oTags(sTag))
         Next
+    End Function
+
+    ' C32 and C36 list the tags they want in an E1 template; they come back in an E2 template.
+    Private Function PlantillaPedida(ByVal sTexto As String) As String
+        Return Tlv("E2", AHex(Tlvs(Etiquetas(Valor(Mid(sTexto, 6), "E1")))))
     End Function
 
     Private Shared Function Tlv(ByVal sTag As String, ByVal sValorHex As String) As String
