@@ -263,9 +263,9 @@ L1:
         Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
-        Comando = "I0401A0A40001029800" 'AceptarTipos con menu
+        Comando = "I0401A0A40001029800" & Chr(3) 'AceptarTipos con menu
         Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
-        Call EscribirTextoPuerto(Comando & Chr(3))
+        Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0  'Completar transmision envio C/U
             If bCancelar Then
