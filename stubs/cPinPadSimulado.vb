@@ -113,22 +113,20 @@ Public Class cPinPadSimulado
     End Sub
 
     Private Sub Escuchar()
-        Dim aBuf(1023) As Byte, nQuieto As Integer
+        Dim aBuf(1023) As Byte
         Do While bActivo
             Dim n As Integer = read(nFd, aBuf, CType(aBuf.Length, IntPtr)).ToInt32()
             If n > 0 Then
                 sEntrada &= Encoding.Latin1.GetString(aBuf, 0, n)
-                nQuieto = 0
             Else
                 ' Nothing waiting, or no program holds the port open.
                 Thread.Sleep(10)
-                nQuieto += 1
             End If
-            Dim sTrama As String = SacarTrama(nQuieto >= 5)
+            Dim sTrama As String = SacarTrama()
             Do While sTrama IsNot Nothing
                 If Eco Then Console.WriteLine("<- " & Legible(sTrama))
                 Atender(sTrama)
-                sTrama = SacarTrama(nQuieto >= 5)
+                sTrama = SacarTrama()
             Loop
         Loop
     End Sub
@@ -136,7 +134,7 @@ Public Class cPinPadSimulado
     ' Takes the next control character, or frame from STX or SI through its check character, off
     ' the input; Nothing while it is incomplete. C30, C32, C34 and C36 carry their body's length,
     ' and their body may hold ETX.
-    Private Function SacarTrama(ByVal bQuieto As Boolean) As String
+    Private Function SacarTrama() As String
         Do While sEntrada <> ""
             Dim c As Char = sEntrada(0)
             If c = ACK OrElse c = NAK OrElse c = EOT Then Return Tomar(1)
@@ -151,10 +149,6 @@ Public Class cPinPadSimulado
                     If nFin < 0 Then Return Nothing
                 End If
                 If sEntrada.Length > nFin + 1 Then Return Tomar(nFin + 2)
-                ' The standard chip read sends one frame with its check character before ETX.
-                If bQuieto AndAlso nFin > 1 AndAlso LRC(sEntrada.Substring(1, nFin - 2)) = sEntrada(nFin - 1) Then
-                    Return Trama(Tomar(nFin + 1).Substring(1, nFin - 2))
-                End If
                 Return Nothing
             End If
             sEntrada = sEntrada.Substring(1)
