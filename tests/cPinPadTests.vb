@@ -48,6 +48,9 @@ Public Class cPinPadTests
             Dim pp As New cPinPad With {.Puerto = 107}, sBanda As String = Nothing
             Assert.True(pp.LeerCHIP(sBanda), pp.MsgError)
             Assert.Equal("", sBanda)
+            ' A frame the pad refused would leave its NAK for the next job.
+            Assert.False(pp.VerificarClaveMaestra(2))
+            Assert.Equal("Falta Cargar Clave Maestra", pp.MsgError)
         End Using
     End Sub
 
