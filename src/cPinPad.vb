@@ -646,6 +646,9 @@ L1:
             Loop While (Timer - TimeProc) <= TimeOut
             ' If nothing at all is received in a 15-second wait, resending stops at once.
             If Resp = "" Then Exit Do
+            ' A wait that ran out on EOT after the first send, or on stray bytes, counts as a send
+            ' too, so the frame still goes out at most three times.
+            If NroAtenciones < 4 And InStr(1, Resp, Chr(21)) = 0 Then NroAtenciones = NroAtenciones + 1
         Loop Until NroAtenciones > 3
 
         ' Reaching here without an ACK, whether after resends or silence, is reported as ppError.

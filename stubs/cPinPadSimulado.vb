@@ -52,6 +52,8 @@ Public Class cPinPadSimulado
     Public TeclaCancelar As Boolean
     ''' <summary>How many of the next frames go out with a wrong check character, as on a noisy line.</summary>
     Public ChecksErrados As Integer
+    ''' <summary>How many of the next ACKs to a command arrive garbled, as on a noisy line.</summary>
+    Public AcksErrados As Integer
     ''' <summary>Writes every frame that comes and goes to the console.</summary>
     Public Eco As Boolean
 
@@ -194,7 +196,7 @@ Public Class cPinPadSimulado
     ' ACK at once, then a moment later the reply frame, EOT for the cancel key, or nothing while the
     ' pad waits for what was asked.
     Private Sub Responder(ByVal sTexto As String)
-        Escribir(ACK)
+        If AcksErrados > 0 Then AcksErrados -= 1 : Escribir(ChrW(AscW(ACK) Xor 1)) Else Escribir(ACK)
         If sTexto Is Nothing Then Return
         Thread.Sleep(Pausa)
         If sTexto = EOT Then Escribir(EOT) Else EnviarTrama(Trama(sTexto))

@@ -64,6 +64,14 @@ Public Class cPinPadTests
             Assert.True(pp.IngresarPIN("4111111111111111", "FEDCBA9876543210", "Monto", "100", sPIN), pp.MsgError)
             Assert.Equal("041225EEEEEEEEEE", sPIN)
         End Using
+        ' A pad that answers with no ACK, only stray bytes and EOT, gets the frame twice, not forever.
+        Using oPad As New cPinPadSimulado(114, False) With {.PIN = "1234", .TeclaCancelar = True, .AcksErrados = 2}
+            oPad.Iniciar()
+            Dim pp As New cPinPad With {.Puerto = 114}, sPIN As String = ""
+            Assert.True(pp.TransferirClaveMaestra("0123456789ABCDEF"))
+            Assert.False(pp.IngresarPIN("4111111111111111", "FEDCBA9876543210", "Monto", "100", sPIN))
+            Assert.Equal("Error de Comunicacion con PinPad 2", pp.MsgError)
+        End Using
     End Sub
 
     <Fact>
