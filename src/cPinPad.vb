@@ -1021,8 +1021,9 @@ L1:
         NroAtenciones = 1
         Do
             Resp = Resp & LeerTextoPuerto()
-            ' The echo is compared only once both ACK and SO are in the buffer.
-            If InStr(1, Resp, Chr(6)) > 0 And InStr(1, Resp, Chr(14)) > 0 Then
+            ' The echo is compared only once ACK, SO and the check character after SO are in the
+            ' buffer.
+            If InStr(1, Resp, Chr(6)) > 0 And InStr(1, Resp, Chr(14)) > 0 And InStr(1, Resp, Chr(14)) < Len(Resp) Then
                 PosEt = InStr(1, Resp, Chr(6))
                 Resp = Mid(Resp, PosEt + 1)
                 ' The pad answers the key load with ACK followed by an echo of the whole frame.

@@ -54,6 +54,8 @@ Public Class cPinPadSimulado
     Public ChecksErrados As Integer
     ''' <summary>How many of the next ACKs to a command arrive garbled, as on a noisy line.</summary>
     Public AcksErrados As Integer
+    ''' <summary>Milliseconds between the bytes the pad writes, as on a slow line; 0 writes at once.</summary>
+    Public PausaPorByte As Integer
     ''' <summary>Writes every frame that comes and goes to the console.</summary>
     Public Eco As Boolean
 
@@ -179,7 +181,14 @@ Public Class cPinPadSimulado
     Private Sub Escribir(ByVal s As String)
         If Eco Then Console.WriteLine("-> " & Legible(s))
         Dim a As Byte() = Encoding.Latin1.GetBytes(s)
-        write(nFd, a, CType(a.Length, IntPtr))
+        If PausaPorByte > 0 Then
+            For Each b As Byte In a
+                write(nFd, {b}, CType(1, IntPtr))
+                Thread.Sleep(PausaPorByte)
+            Next
+        Else
+            write(nFd, a, CType(a.Length, IntPtr))
+        End If
         VelocidadInicial()
     End Sub
 

@@ -74,11 +74,14 @@ Public Class cPinPadTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ClaveMaestra_SeCargaVerificaYSelecciona()
-        Using oPad As New cPinPadSimulado(109, False)
+    ' On a slow line the echo of the key load comes a byte at a time.
+    <Theory>
+    <InlineData(109, 0)>
+    <InlineData(115, 100)>
+    Public Sub ClaveMaestra_SeCargaVerificaYSelecciona(ByVal nPuerto As Integer, ByVal nPausaPorByte As Integer)
+        Using oPad As New cPinPadSimulado(nPuerto, False) With {.PausaPorByte = nPausaPorByte}
             oPad.Iniciar()
-            Dim pp As New cPinPad With {.Puerto = 109}
+            Dim pp As New cPinPad With {.Puerto = nPuerto}
             Assert.False(pp.VerificarClaveMaestra(0))
             Assert.Equal("Falta Cargar Clave Maestra", pp.MsgError)
             Assert.False(pp.SelClaveMaestra(0))
