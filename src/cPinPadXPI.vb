@@ -881,7 +881,7 @@ L2:
         Datos = "C36"
 
         Dim LenTag As String = objCadena.HEXtoASCII(Replace(TagStrID, " ", ""))
-        LenTag = objCadena.HEXtoASCII("E1") & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(LenTag), 1)) & LenTag
+        LenTag = objCadena.HEXtoASCII("E1") & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(LenTag), 2)) & LenTag
 
         Datos = Datos & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(LenTag), 4)) & LenTag & Chr(&H3)
         Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))

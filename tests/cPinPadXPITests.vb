@@ -168,6 +168,9 @@ Public Class cPinPadXPITests
             oTag.CargarTAGPAR(sDato)
             Assert.Equal("A0000000031010", oTag.ApplicationIdentifier)
             Assert.Equal("0858", oTag.TerminalCurrencyCode)
+            ' A list of 16 bytes or more needs both hex digits of the E1 length.
+            Assert.True(pp.LeerEMVTags("9F26 9F27 9F10 9F36 9F1A 9F33 95 9B 9F37", sDato))
+            Assert.EndsWith(Bytes("9F370412345678"), sDato)
             Assert.False(pp.LeerEMVTag("9F02", sDato))
             Assert.Equal("ERROR XPI - Comando Invalido", pp.MsgError)
         End Using
