@@ -991,6 +991,7 @@ L0:
         Call CerrarPuerto()
         Exit Function
 L1:
+        nError = PinPadError.ppError
         sError = "ERROR al Inicializar PinPad - " & Err.Number & " " & Err.Description
         Resume L0
     End Function
@@ -1070,6 +1071,7 @@ L0:
         Call CerrarPuerto()
         Exit Function
 L1:
+        nError = PinPadError.ppError
         sError = "ERROR TransferirClaveMaestra - " & Err.Number & " " & Err.Description
         Resume L0
     End Function
@@ -1200,6 +1202,7 @@ L0:
         Call CerrarPuerto()
         Exit Function
 L1:
+        nError = PinPadError.ppError
         sError = "ERROR Comando SelClaveMaestra - " & Err.Number & " " & Err.Description
         Resume L0
     End Function

@@ -2027,6 +2027,7 @@ L0:
         Call CerrarPuerto()
         Return bResp
 L1:
+        nError = PinPadError.ppError
         sError = "ERROR al Inicializar PinPad - " & Err().Number & " " & Err().Description
         GoTo L0
     End Function
@@ -2089,6 +2090,7 @@ L0:
         Call CerrarPuerto()
         Return bResp
 L1:
+        nError = PinPadError.ppError
         sError = "ERROR TransferirClaveMaestra - " & Err().Number & " " & Err().Description
         GoTo L0
     End Function
@@ -2189,6 +2191,7 @@ L0:
         Call CerrarPuerto()
         Return bResp
 L1:
+        nError = PinPadError.ppError
         sError = "ERROR Comando SelClaveMaestra - " & Err().Number & " " & Err().Description
         GoTo L0
     End Function
