@@ -450,9 +450,10 @@ L1:
                 PosEt = InStr(1, Resp, Chr(3))
                 If PosEt > 1 And Len(Resp) > PosEt Then
                     IndSTX = InStr(1, Resp, Chr(2))
+                    PosEt = PosEt - IndSTX + 1
                     Resp = Mid(Resp, IndSTX, PosEt + 1)
-                    ' Mid from STX keeps PosEt+1 characters, which is STX through the check
-                    ' character when STX is first. The check covers characters 2 to PosEt, i.e.
+                    ' PosEt now counts from STX, so Mid keeps PosEt+1 characters, STX through the
+                    ' check character. The check covers characters 2 to PosEt, i.e.
                     ' payload plus ETX. Example: with ETX at 29, the frame is cut to 30
                     ' characters, checked over 2-29, and compared with character 30.
                     If Asc(Mid(Resp, PosEt + 1, 1)) = objPPEst.LRC(Mid(Resp, 2, PosEt - 1)) Then
