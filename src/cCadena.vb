@@ -95,9 +95,9 @@ Class cCadena
             If Len(sResult) < nLenStr Then
                 sResult = StrDup((nLenStr - sResult.Length), "0") & sResult
             Else
-                ' A value longer than nLenStr keeps its leftmost, high-order digits: 4660 (1234
-                ' hex) with nLenStr 2 gives "12".
-                sResult = Mid(sResult, 1, nLenStr)
+                ' A value longer than nLenStr keeps its rightmost, low-order digits: 4660 (1234
+                ' hex) with nLenStr 2 gives "34".
+                sResult = Right(sResult, nLenStr)
             End If
         End If
 
