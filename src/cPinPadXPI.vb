@@ -2056,7 +2056,7 @@ L1:
         I1 = 1
         Do
             Datos = Datos & LeerTextoPuerto()
-            If InStr(1, Datos, Chr(&H6)) > 0 And InStr(1, Datos, Chr(&HE)) > 0 Then
+            If InStr(1, Datos, Chr(&H6)) > 0 And InStr(1, Datos, Chr(&HE)) > 0 And InStr(1, Datos, Chr(&HE)) < Len(Datos) Then
                 ' se Elimina Chra PrACK y el Comando del Buffer
                 I2 = InStr(1, Datos, Chr(&H6))
                 Datos = Mid(Datos, I2 + 1)

@@ -236,11 +236,14 @@ Public Class cPinPadXPITests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ClaveMaestra_SeCargaVerificaYSelecciona()
-        Using oPad As New cPinPadSimulado(221, True)
+    ' On a slow line the echo of the key load comes a byte at a time.
+    <Theory>
+    <InlineData(221, 0)>
+    <InlineData(226, 100)>
+    Public Sub ClaveMaestra_SeCargaVerificaYSelecciona(ByVal nPuerto As Integer, ByVal nPausaPorByte As Integer)
+        Using oPad As New cPinPadSimulado(nPuerto, True) With {.PausaPorByte = nPausaPorByte}
             oPad.Iniciar()
-            Dim pp As New cPinPadXPI With {.Puerto = 221}
+            Dim pp As New cPinPadXPI With {.Puerto = nPuerto}
             Assert.False(pp.VerificarClaveMaestra(0))
             Assert.Equal("Falta Cargar Clave Maestra", pp.MsgError)
             Assert.False(pp.SelClaveMaestra(0))
