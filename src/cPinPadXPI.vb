@@ -30,6 +30,7 @@ Public Class cPinPadXPI
     End Enum
 
     Private Const TimeOut As Integer = 15
+    Private Const TimeOutEMv As Integer = 45
     Private Shared ReadOnly Reloj As Stopwatch = Stopwatch.StartNew()
     ''' <summary>
     ''' Seconds for the time-outs. It hides Visual Basic's Timer, which goes back to 0 at midnight
@@ -40,7 +41,6 @@ Public Class cPinPadXPI
             Return Reloj.Elapsed.TotalSeconds
         End Get
     End Property
-    Private Const TimeOutEMv As Integer = 45
 
     Private bCancelar As Boolean
     Private nPuerto As Integer = 1
