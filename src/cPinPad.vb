@@ -16,16 +16,6 @@ Public Class cPinPad
     ''' In seconds, compared with Timer.
     ''' </summary>
     Private Const TimeOut As Integer = 15
-    Private Shared ReadOnly Reloj As Stopwatch = Stopwatch.StartNew()
-    ''' <summary>
-    ''' Seconds for the time-outs. It hides Visual Basic's Timer, which goes back to 0 at midnight
-    ''' and would keep a wait begun just before it going for most of a day.
-    ''' </summary>
-    Private Shared ReadOnly Property Timer As Double
-        Get
-            Return Reloj.Elapsed.TotalSeconds
-        End Get
-    End Property
 
     ''' <summary>
     ''' Set by the caller and read only by LeerCHIP and LeerBANDA while they wait.

@@ -31,16 +31,6 @@ Public Class cPinPadXPI
 
     Private Const TimeOut As Integer = 15
     Private Const TimeOutEMv As Integer = 45
-    Private Shared ReadOnly Reloj As Stopwatch = Stopwatch.StartNew()
-    ''' <summary>
-    ''' Seconds for the time-outs. It hides Visual Basic's Timer, which goes back to 0 at midnight
-    ''' and would keep a wait begun just before it going for most of a day.
-    ''' </summary>
-    Private Shared ReadOnly Property Timer As Double
-        Get
-            Return Reloj.Elapsed.TotalSeconds
-        End Get
-    End Property
 
     Private bCancelar As Boolean
     Private nPuerto As Integer = 1
