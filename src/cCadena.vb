@@ -71,12 +71,12 @@ Class cCadena
         Dim sResult As String = ""
         Dim nResult As Integer
 
-        Do While Not CBool(nDecNum = 0)
+        Do While nDecNum <> 0
 
             nResult = nDecNum Mod 16
 
             If nResult <= 9 Then
-                sResult = Chr(Asc(CStr(nResult))) & sResult
+                sResult = CStr(nResult) & sResult
             Else
                 sResult = Chr(Asc("A") + nResult - 10) & sResult
             End If

@@ -20,15 +20,11 @@ Friend Class cPPEstandar
     Public Function LRC(ByVal Texto As String) As Long
         Dim i As Long
         Dim Psw As Long
-        Dim Valor1 As Long
-        Dim Valor2 As Long
 
         Psw = 0
-        Valor1 = 1
-        Valor2 = Len(Texto)
 
-        For i = Valor1 To Valor2
-            Psw = Psw Xor Asc(Mid(Texto, CInt(i), 1))
+        For i = 1 To Len(Texto)
+            Psw = Psw Xor Asc(Mid(Texto, i, 1))
         Next
 
         Return Psw
@@ -41,7 +37,7 @@ Friend Class cPPEstandar
         Mandar = "M02" & Chr(SO)
         ' The checksum covers the text and the closing SO but not the opening SI, so it must be
         ' computed before SI is prepended.
-        Mandar = Chr(SI) & Mandar & Chr(CInt(LRC(Mandar)))
+        Mandar = Chr(SI) & Mandar & Chr(LRC(Mandar))
         ' The frame goes out as hexadecimal text, not raw bytes.
         Mandar = objCadena.ASCIItoHEX(Mandar, "")
 
@@ -56,7 +52,7 @@ Friend Class cPPEstandar
         '"M02"
         Mandar = "M0102" & Chr(SO)
 
-        Mandar = Chr(SI) & Mandar & Chr(CInt(LRC(Mandar)))
+        Mandar = Chr(SI) & Mandar & Chr(LRC(Mandar))
         Mandar = objCadena.ASCIItoHEX(Mandar, "")
 
         Return Mandar
