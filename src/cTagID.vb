@@ -574,12 +574,9 @@ Public Class cTagID
     ''*****************************************************************************************
     Public Sub CargarTAGC30(ByVal Cadena As String)
         Dim aNChar As Int64
-        Dim aUChar As Int64
-        Dim aCadena As String
-        Dim aComando As String
-        aComando = Mid(Cadena, 2, 3)
-        aCadena = Mid(Cadena, 5, 2)
-        ' aComando and aCadena come from the raw ASCII reply before conversion. After ASCIItoHEX
+        Dim aCodResp As String
+        aCodResp = Mid(Cadena, 5, 2)
+        ' aCodResp comes from the raw ASCII reply before conversion. After ASCIItoHEX
         ' each byte is two hex digits, and dropping the first 16 digits skips the first eight
         ' bytes so parsing starts at the first tag.
         Cadena = objCadena.ASCIItoHEX(Cadena, "")
@@ -589,12 +586,12 @@ Public Class cTagID
         ' Status 21 is handled as a magnetic stripe read and 00 as a chip read. Any other status
         ' only resets sSignatureFlag and nCardId, and leaves bLecturaCHIP and all card fields as
         ' they were.
-        If aCadena = "21" Then
+        If aCodResp = "21" Then
             bLecturaCHIP = False
             If Mid(Cadena, 1, 2) = "C2" Then
                 ' Lengths are byte counts while the data is in hex digits, hence the factor of
                 ' two. A length byte of 13 hex is 19 bytes, read as 38 hex digits.
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 sTrackII = Trim(objCadena.HEXtoASCII(Mid(Cadena, 5, aNChar)))
                 If Len(sTrackII) > 0 Then
                     ' Every D becomes the = separator, the same substitution the chip path applies
@@ -609,7 +606,7 @@ Public Class cTagID
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
             If Mid(Cadena, 1, 2) = "C2" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 sTrackI = Trim(objCadena.HEXtoASCII(Mid(Cadena, 5, aNChar)))
                 If Len(sTrackI) > 0 Then
                     If Mid(sTrackI, Len(sTrackI), 1) = "." Then
@@ -620,38 +617,38 @@ Public Class cTagID
                 End If
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
-        ElseIf aCadena = "00" Then ''CHIP
+        ElseIf aCodResp = "00" Then ''CHIP
             bLecturaCHIP = True
             ' Chip tags are matched in a fixed order, each only when it sits at the head of the
             ' remaining data. An absent tag is skipped, but a tag that arrives out of this order
             ' is never read and its field keeps its previous value.
             If Mid(Cadena, 1, 2) = "4F" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 sApplicationIdentifier = Mid(Cadena, 5, aNChar)
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "9F12" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sApplicationPreferredName = objCadena.HEXtoASCII(Mid(Cadena, 7, aNChar))
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
             If Mid(Cadena, 1, 2) = "50" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 sApplicationLabel = objCadena.HEXtoASCII(Mid(Cadena, 5, aNChar))
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "5F30" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sServiceCode = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "5F20" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sCardHolderName = objCadena.HEXtoASCII(Mid(Cadena, 7, aNChar))
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
             If Mid(Cadena, 1, 2) = "57" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 ' Tag 57 stays in hex; only the separator D is turned into =, so the result has
                 ' the same layout as a swiped track II.
                 sTrackII = Replace(Mid(Cadena, 5, aNChar), "D", "=")
@@ -659,22 +656,22 @@ Public Class cTagID
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
             If Mid(Cadena, 1, 2) = "5A" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 sPrimaryAccountNumber = Mid(Cadena, 5, aNChar)
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "5F24" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sApplicationExpiryDate = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "5F34" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sApplicationSequenceNumber = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "5F25" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sApplicationEffectiveDate = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
@@ -792,10 +789,7 @@ Public Class cTagID
         ' Reads fields and writes only Resp, so ToTexto, ToLogEI and TarjetaPINON can each call it
         ' without changing the object. The result is one of the TIPO_TERMINALACTIONCODE values,
         ' starting from TAC_Defecto.
-        Dim aFechaR As String
-        Dim aFechaA As String
         Dim nRetorno As Integer
-        Dim j As Integer
         Dim sDato As String
         nRetorno = TIPO_TERMINALACTIONCODE.TAC_Defecto
         TerminalActionCode = TIPO_TERMINALACTIONCODE.TAC_Defecto
@@ -956,11 +950,6 @@ Public Class cTagID
     ''*****************************************************************************************
     Public Sub CargarTAGC32(ByVal Cadena As String)
         Dim aNChar As Int64
-        Dim aUChar As Int64
-        Dim aCadena As String
-        Dim aComando As String
-        aComando = Mid(Cadena, 2, 3)
-        aCadena = Mid(Cadena, 5, 2)
         Cadena = objCadena.ASCIItoHEX(Cadena, "")
         ' As in CargarTAGC30, the first eight bytes of the reply (16 hex digits) are skipped
         ' before the tags.
@@ -968,43 +957,43 @@ Public Class cTagID
         ' The first two blocks both use tag C2. The first is stored as the signature flag and the
         ' second as the authentication status, so their order is what tells them apart.
         If Mid(Cadena, 1, 2) = "C2" Then
-            aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+            aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
             sSignatureFlag = Mid(Cadena, 5, aNChar)
             Cadena = Mid(Cadena, 5 + aNChar)
         End If
         If Mid(Cadena, 1, 2) = "C2" Then
-            aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+            aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
             sAuthenticationStatus = Mid(Cadena, 5, aNChar)
             Cadena = Mid(Cadena, 5 + aNChar)
         End If
         If Mid(Cadena, 1, 2) = "95" Then
-            aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+            aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
             sTerminalVerificationResults = Mid(Cadena, 5, aNChar)
             Cadena = Mid(Cadena, 5 + aNChar)
         End If
         If Mid(Cadena, 1, 2) = "9B" Then
-            aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+            aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
             sTransactionStatusInformation = Mid(Cadena, 5, aNChar)
             Cadena = Mid(Cadena, 5 + aNChar)
         End If
         If Mid(Cadena, 1, 4) = "9F27" Then
-            aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+            aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
             sCryptogramInformationData = Mid(Cadena, 7, aNChar)
             Cadena = Mid(Cadena, 7 + aNChar)
         End If
         If Mid(Cadena, 1, 2) = "8A" Then
-            aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+            aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
             ' The response code is kept as text, not hex, because tag 8A holds characters.
             sAuthorizationResponseCode = objCadena.HEXtoASCII(Mid(Cadena, 5, aNChar))
             Cadena = Mid(Cadena, 5 + aNChar)
         End If
         If Mid(Cadena, 1, 4) = "9F26" Then
-            aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+            aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
             sApplicationCryptogram = Mid(Cadena, 7, aNChar)
             Cadena = Mid(Cadena, 7 + aNChar)
         End If
         If Mid(Cadena, 1, 4) = "9F36" Then
-            aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+            aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
             sApplicationTransactionCounter = Mid(Cadena, 7, aNChar)
             Cadena = Mid(Cadena, 7 + aNChar)
         End If
@@ -1016,13 +1005,13 @@ Public Class cTagID
             ' 81 9A the content is 154 bytes, so 308 hex digits are kept and whatever follows the
             ' template is dropped.
             If Mid(Cadena, 1, 2) = "82" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 4))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 4)) * 2
                 Cadena = Mid(Cadena, 7, aNChar)
             ElseIf Mid(Cadena, 1, 2) = "81" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 Cadena = Mid(Cadena, 5, aNChar)
             Else
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 1, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 1, 2)) * 2
                 Cadena = Mid(Cadena, 3, aNChar)
             End If
 
@@ -1030,33 +1019,33 @@ Public Class cTagID
             ' only after the length markers above have been consumed, so the two cannot be
             ' confused.
             If Mid(Cadena, 1, 2) = "82" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 sApplicationInterchangeProfile = Mid(Cadena, 5, aNChar)
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
             If Mid(Cadena, 1, 2) = "9C" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 sTransactionType = Mid(Cadena, 5, aNChar)
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "9F10" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sIssuerApplicationData = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "9F33" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sTerminalCapabilities = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
 
             If Mid(Cadena, 1, 4) = "9F1A" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sTerminalCountryCode = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "9F37" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sUnpredictableNumber = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
@@ -1067,7 +1056,6 @@ Public Class cTagID
     '' PARAMETROS DE SALIDA
     ''*****************************************************************************************
     Public Function CargarTAGPAR(ByVal Cadena As String) As String
-        Dim aUChar As Int64
         Dim aNChar As Int64
         ' Both fields are cleared first, so a reply without an E2 template or without these tags
         ' leaves them empty. An empty identifier makes a later stripe read of a chip card report 2
@@ -1081,24 +1069,24 @@ Public Class cTagID
 
             Cadena = Mid(Cadena, 3)
             If Mid(Cadena, 1, 2) = "82" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 4))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 4)) * 2
                 Cadena = Mid(Cadena, 7, aNChar)
             ElseIf Mid(Cadena, 1, 2) = "81" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 Cadena = Mid(Cadena, 5, aNChar)
             Else
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 1, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 1, 2)) * 2
                 Cadena = Mid(Cadena, 3, aNChar)
             End If
 
 
             If Mid(Cadena, 1, 2) = "4F" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 3, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 3, 2)) * 2
                 sApplicationIdentifier = Mid(Cadena, 5, aNChar)
                 Cadena = Mid(Cadena, 5 + aNChar)
             End If
             If Mid(Cadena, 1, 4) = "5F2A" Then
-                aNChar = Val(objCadena.HEXToDEC(Mid(Cadena, 5, 2))) * 2
+                aNChar = objCadena.HEXToDEC(Mid(Cadena, 5, 2)) * 2
                 sTerminalCurrencyCode = Mid(Cadena, 7, aNChar)
                 Cadena = Mid(Cadena, 7 + aNChar)
             End If
@@ -1110,9 +1098,7 @@ Public Class cTagID
     '' Carga datos de tipo lista tlv para retorno EstructuraInterna
     ''*****************************************************************************************
     Public Function ToTagEI() As String
-        Dim sDato As String
         Dim sCadena As String
-        Dim nLen As Integer
         ToTagEI = ""
         sCadena = ""
         ' Only CardId 2 produces output. CargarTAGC30 sets nCardId to 0 for stripe reads and to
@@ -1171,21 +1157,20 @@ Public Class cTagID
             ' Issuer response data is taken only for chip reads. For a stripe read the value is
             ' ignored and the issuer fields keep their previous contents.
             If bLecturaCHIP = True Then
-                Value = Value
                 ' Tags must arrive as 0091, 0071, 0072 in that order, each with a one-byte length.
                 ' A tag that is not at the head of what remains is not read.
                 If Mid(Value, 1, 4) = "0091" Then
-                    nLen = Val(objCadena.HEXToDEC(Mid(Value, 5, 2))) * 2
+                    nLen = objCadena.HEXToDEC(Mid(Value, 5, 2)) * 2
                     sIssuerAuthenticationData = Mid(Value, 7, nLen)
                     Value = Mid(Value, 7 + nLen)
                 End If
                 If Mid(Value, 1, 4) = "0071" Then
-                    nLen = Val(objCadena.HEXToDEC(Mid(Value, 5, 2))) * 2
+                    nLen = objCadena.HEXToDEC(Mid(Value, 5, 2)) * 2
                     sIssuerScript71 = Mid(Value, 7, nLen)
                     Value = Mid(Value, 7 + nLen)
                 End If
                 If Mid(Value, 1, 4) = "0072" Then
-                    nLen = Val(objCadena.HEXToDEC(Mid(Value, 5, 2))) * 2
+                    nLen = objCadena.HEXToDEC(Mid(Value, 5, 2)) * 2
                     sIssuerScript72 = Mid(Value, 7, nLen)
                     Value = Mid(Value, 7 + nLen)
                 End If
@@ -1290,9 +1275,7 @@ Salir:
         ' then the track II service code.
         Dim sDato As String
         Dim sTipoService As String
-        Dim nTipoLectura As Integer
         Dim nCodeAction As Integer
-        Dim sCadena As String
         TarjetaPINON = 0
         If bLecturaCHIP = True Then
             nCodeAction = TerminalActionCode(sDato)
