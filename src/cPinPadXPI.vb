@@ -811,7 +811,7 @@ L2:
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando("" & Chr(&H2) & "C20", 7, 3, TipoLenData.tlDecx2, 0, 5, 2, TimeOut, "00", Datos)
+        bRes = RespuestaComando(Chr(&H2) & "C20", 7, 3, TipoLenData.tlDecx2, 0, 5, 2, TimeOut, "00", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp = "00" Then
@@ -880,7 +880,7 @@ L2:
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando("" & Chr(&H2) & "C36", 7, 2, TipoLenData.tlCarToHD, 0, 5, 2, TimeOut, "00", Datos)
+        bRes = RespuestaComando(Chr(&H2) & "C36", 7, 2, TipoLenData.tlCarToHD, 0, 5, 2, TimeOut, "00", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp = "00" Then
@@ -941,7 +941,7 @@ L2:
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando("" & Chr(&H2) & "C19", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(&H2) & "C19", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp = "00" Then
@@ -996,7 +996,7 @@ L2:
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando("" & Chr(&H2) & "C21", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(&H2) & "C21", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp = "00" Then
@@ -1051,7 +1051,7 @@ L2:
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando("" & Chr(&H2) & "C25", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(&H2) & "C25", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp <> "00" Then
@@ -1093,8 +1093,8 @@ L2:
         Dim CodRespEMV As String
         Dim RespEMV As String
         Dim bRes As Boolean = False
-        Dim i As Integer
-        Dim TagID72 As String
+        Dim nErrorPrevio As Integer
+        Dim sErrorPrevio As String
         sError = ""
         nError = PinPadError.ppNOAprobado
         bHeredarError = True
@@ -1194,12 +1194,12 @@ L2:
         If bRes Then
             If TagID.IssuerScript72 <> "" Then
                 ' Actualizar TAG 
-                i = nError
-                TagID72 = sError
+                nErrorPrevio = nError
+                sErrorPrevio = sError
                 Call GrabarSCRIPT("72", TagID.IssuerScript72)
                 Thread.Sleep(50)
-                nError = i
-                sError = TagID72
+                nError = nErrorPrevio
+                sError = sErrorPrevio
             End If
         End If
 
@@ -1253,7 +1253,7 @@ L2:
         If bRes = False Then GoTo L0
 
         Datos = ""
-        bRes = RespuestaComando("" & Chr(&H2) & "I02", 0, 0, 0, 7, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(&H2) & "I02", 0, 0, 0, 7, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 1)
             bRes = CodResp = "0"
@@ -1296,7 +1296,7 @@ L1:
         If bRes = False Then GoTo L0
 
         Datos = ""
-        bRes = RespuestaComando("" & Chr(&H2) & "I05", 0, 0, 0, 7, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(&H2) & "I05", 0, 0, 0, 7, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 1)
             bRes = CodResp = "1"
@@ -1448,7 +1448,7 @@ L2:
                 bRes = False
                 If Asc(Mid(Datos, 1, 1)) = 2 And Mid(Datos, 2, 2) = "71" Then
                     If Trim(ClaveTrabajo) = "" Then
-                        KeySerialNumber = "F" & Mid(Datos, 5, TimeOut)
+                        KeySerialNumber = "F" & Mid(Datos, 5, 15)
                         NroPIN = Mid(Datos, 20, 16)
                     Else
                         KeySerialNumber = ""
@@ -1611,7 +1611,7 @@ L1:
         Dim Intento1 As Integer = 1
 
         Dim pError As Integer = 2
-        Dim Me_sError As String = ""
+        Dim sErrorEnvio As String = ""
         Dim bMsg As Boolean
         Dim ETmp As Single
 
@@ -1636,7 +1636,7 @@ L1:
                     Exit Do
 
                 ElseIf InStr(1, StrResp, Chr(&H15)) > 0 Then
-                    Me_sError = "ERROR en Formato Mensaje"
+                    sErrorEnvio = "ERROR en Formato Mensaje"
                     pError = PinPadError.ppError
                     Exit Do
 
@@ -1655,7 +1655,7 @@ L1:
                 Thread.Sleep(50)
 
                 If Timer - ETmp > TimeOut Then
-                    Me_sError = "ERROR de Comunicacion con PinPad (TimeOut )"
+                    sErrorEnvio = "ERROR de Comunicacion con PinPad (TimeOut )"
                     pError = PinPadError.ppTimeOut
                     Exit Do
                 End If
@@ -1674,7 +1674,7 @@ L1:
 
         If bMsg = False Then
             If bHeredarError Then
-                sError = Me_sError
+                sError = sErrorEnvio
                 nError = pError
             End If
         End If
@@ -1729,13 +1729,11 @@ L1:
         Dim i As Integer
         Dim j As Long, K As Long
         Dim LenDato As Long
-        Dim Lenstring As String
         Dim bEnvLRC As Boolean
         Dim Intento As Integer
 
         StrRespuesta = ""
         bEnvLRC = True
-        Lenstring = Chr(&H3)
 
         If PosLen = 0 And LenStr = 0 Then bEnvLRC = False
         Intento = 1
@@ -1768,8 +1766,7 @@ L1:
                             ' Respuesta = Nueva Cadena
                             Respuesta = Mid(Respuesta, j)
                             j = 1
-                            K = 2
-                            For i = K To Len(Respuesta)
+                            For i = 2 To Len(Respuesta)
                                 If Mid(Respuesta, i, 1) = Chr(&H2) Then
                                     j = j + 1
                                 Else
@@ -1800,7 +1797,7 @@ L1:
                                         End If
                                     End If
                                 Else
-                                    K = InStr(1, Respuesta, Lenstring)
+                                    K = InStr(1, Respuesta, Chr(&H3))
                                     If K > 0 Then
                                         LenStr = K + 1
                                         bLen = True
@@ -1890,8 +1887,6 @@ L1:
 L0:
         Return bRes
 L1:
-        Dim Er1 As String
-        Er1 = Err().Description
         GoTo L0
     End Function
 
@@ -2042,17 +2037,17 @@ L1:
 
         Datos = ""
         Dim TiempoPP As Single = Timer
-        Dim I1, I2 As Integer
-        I1 = 1
+        Dim NroAtenciones, PosEt As Integer
+        NroAtenciones = 1
         Do
             Datos = Datos & LeerTextoPuerto()
             If InStr(1, Datos, Chr(&H6)) > 0 And InStr(1, Datos, Chr(&HE)) > 0 And InStr(1, Datos, Chr(&HE)) < Len(Datos) Then
                 ' se Elimina Chra PrACK y el Comando del Buffer
-                I2 = InStr(1, Datos, Chr(&H6))
-                Datos = Mid(Datos, I2 + 1)
+                PosEt = InStr(1, Datos, Chr(&H6))
+                Datos = Mid(Datos, PosEt + 1)
                 If Datos = CadenaEliminar Then
                     Datos = ""
-                    I1 = 2
+                    NroAtenciones = 2
                     Call NotificarComando(Chr(&H6))
                 Else
                     Call NotificarComando(Chr(&H4))
@@ -2062,7 +2057,7 @@ L1:
             ElseIf InStr(1, Datos, Chr(&H15)) > 0 Then
                 Exit Do
             ElseIf InStr(1, Datos, Chr(&H4)) > 0 Then
-                If I1 = 1 Then Exit Do
+                If NroAtenciones = 1 Then Exit Do
                 ' Comando se Ejecuto Correctamente 
                 nError = PinPadError.ppAprobado
                 Exit Do
@@ -2088,7 +2083,7 @@ L1:
     Public Function VerificarClaveMaestra(ByVal PosClave As Integer) As Boolean
         Dim bResp As Boolean = False
         Dim Datos As String
-        Dim I1 As Integer
+        Dim PosEt As Integer
         sError = ""
         nError = PinPadError.ppError
         On Error GoTo L1
@@ -2108,9 +2103,9 @@ L1:
             If InStr(1, Datos, Chr(&HE)) > 0 Then
                 Call NotificarComando(Chr(&H6))
                 nError = PinPadError.ppNOAprobado
-                I1 = InStr(1, Datos, Chr(&HF))
-                If I1 > 0 Then
-                    If Mid(Datos, I1 + 1, 3) = "04F" Then
+                PosEt = InStr(1, Datos, Chr(&HF))
+                If PosEt > 0 Then
+                    If Mid(Datos, PosEt + 1, 3) = "04F" Then
                         ' Existe Clave Maestra
                         nError = PinPadError.ppAprobado
                     End If
