@@ -78,7 +78,7 @@ Public Class cPinPad
         ' Every public operation opens the port on entry and closes it at L0. The private helpers
         ' CancelarSESION, CancelarLeerBANDA and NotificarComando only work while one of them holds
         ' the port open.
-        Dim A As Boolean = False
+        Dim bResp As Boolean = False
         With SPort
             ' Closing first lets the settings below take effect on a reopen. Open throws if the
             ' port is missing or busy, and that exception goes to the caller's On Error handler.
@@ -95,13 +95,13 @@ Public Class cPinPad
             .WriteBufferSize = 1024
             .Open()
             If .IsOpen Then
-                A = True
+                bResp = True
             Else
                 nError = PinPadError.ppError
                 sError = "ERROR al Abrir Puerto " & nPuerto
             End If
         End With
-        Return A
+        Return bResp
     End Function
     '-------------------------------
     ' NOMBRE: CerrarPuerto
@@ -1004,7 +1004,7 @@ L1:
     '----------------------------------------------------------------------
     Public Function TransferirClaveMaestra(ClaveMaestra As String) As Boolean
         Dim TimeProc As Single, Resp As String, Comando As String, bOk As Boolean
-        Dim NroAtenciones As Integer, PosEt As Integer, Atencion As Integer
+        Dim NroAtenciones As Integer, PosEt As Integer
 
         sError = "" : nError = PinPadError.ppNOAprobado
         On Error GoTo L1
@@ -1012,7 +1012,6 @@ L1:
 
         Comando = "020" & ClaveMaestra & Chr(14)
         Comando = Chr(15) & Comando & Chr(objPPEst.LRC(Comando))
-        Resp = Comando
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
