@@ -144,10 +144,10 @@ Public Class cPinPad
         On Error GoTo L1
         If Not AbrirPuerto() Then Exit Function
 
-        Comando = "Z8NEW AGE DATA" & Chr(3)
+        Comando = "Z8NEW AGE DATA" & Chr(ETX)
         ' Text commands are framed as STX, payload, ETX, check character. The check is computed
         ' before STX is added, so it covers only the payload and ETX.
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         ' Waiting for the output buffer to empty keeps the reply timer from starting while the
@@ -161,12 +161,12 @@ Public Class cPinPad
             Resp = Resp & LeerTextoPuerto
             ' The whole accumulated reply is searched and ACK is tested first, so an ACK anywhere
             ' wins over a NAK or EOT in the same buffer. Only ACK counts as success here.
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 nError = PinPadError.ppAprobado
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
@@ -217,8 +217,8 @@ L1:
         If Not AbrirPuerto() Then Exit Function
 
         ' PAR 1
-        Comando = "I00" & Chr(3)
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "I00" & Chr(ETX)
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -237,12 +237,12 @@ L1:
             Resp = Resp & LeerTextoPuerto()
             ' In the chip read, EOT also counts as an answer, so only NAK or silence fails this
             ' step.
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 bOk = True
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 bOk = True
                 Exit Do
             End If
@@ -259,12 +259,12 @@ L1:
         End If
 
         ' PAR 2
-        Comando = "I0120" & Chr(3)
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "I0120" & Chr(ETX)
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
-        Comando = "I0401A0A40001029800" & Chr(3) 'AceptarTipos con menu
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "I0401A0A40001029800" & Chr(ETX) 'AceptarTipos con menu
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0  'Completar transmision envio C/U
@@ -278,13 +278,13 @@ L1:
         bOk = False
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
-                NotificarComando(Chr(6))
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
+                NotificarComando(Chr(ACK))
                 bOk = True
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then  'Error
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then  'Error
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 bOk = True
                 Exit Do
             End If
@@ -350,8 +350,8 @@ L1:
         If Not AbrirPuerto() Then Exit Function
 
         ' PAR 1
-        Comando = "Q40" & Chr(3)
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "Q40" & Chr(ETX)
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -366,12 +366,12 @@ L1:
         bOk = False
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 bOk = True
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 bOk = True
                 Exit Do
             End If
@@ -388,8 +388,8 @@ L1:
         End If
 
         ' PAR 2
-        Comando = "Q1" & Chr(3)
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "Q1" & Chr(ETX)
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -404,12 +404,12 @@ L1:
         bOk = False
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 bOk = True
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then  'Error
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then  'Error
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 bOk = True
                 Exit Do
             End If
@@ -437,9 +437,9 @@ L1:
             ' Below 25 characters the buffer is only scanned for EOT. A track frame is parsed only
             ' once ETX has arrived and at least one character follows it.
             If Len(Resp) >= 25 Then   '<STX*4>*...n...."<ETX><lrc>"
-                PosEt = InStr(1, Resp, Chr(3))
+                PosEt = InStr(1, Resp, Chr(ETX))
                 If PosEt > 1 And Len(Resp) > PosEt Then
-                    IndSTX = InStr(1, Resp, Chr(2))
+                    IndSTX = InStr(1, Resp, Chr(STX))
                     PosEt = PosEt - IndSTX + 1
                     Resp = Mid(Resp, IndSTX, PosEt + 1)
                     ' PosEt now counts from STX, so Mid keeps PosEt+1 characters, STX through the
@@ -447,7 +447,7 @@ L1:
                     ' payload plus ETX. Example: with ETX at 29, the frame is cut to 30
                     ' characters, checked over 2-29, and compared with character 30.
                     If Asc(Mid(Resp, PosEt + 1, 1)) = objPPEst.LRC(Mid(Resp, 2, PosEt - 1)) Then
-                        Call NotificarComando(Chr(6))
+                        Call NotificarComando(Chr(ACK))
                         bOk = True
                         Exit Do
                     Else
@@ -456,16 +456,16 @@ L1:
                         ' Same retry rule as the PIN read: NAK after the first and second bad
                         ' check, EOT after the third.
                         If IndEt > 3 Then
-                            Call NotificarComando(Chr(4))
+                            Call NotificarComando(Chr(EOT))
                             Exit Do
                         Else
-                            Call NotificarComando(Chr(21))
+                            Call NotificarComando(Chr(NAK))
                         End If
                     End If
                 End If
             Else
                 ' EOT before a full frame means the pad cancelled the swipe.
-                PosGS = InStr(1, Resp, Chr(4))
+                PosGS = InStr(1, Resp, Chr(EOT))
                 If PosGS > 0 Then
                     Resp = Mid(Resp, 1, PosGS + 1)
                     nError = PinPadError.ppCancel
@@ -493,9 +493,9 @@ L1:
             bOk = False
             ' A valid track reply starts with STX and "81.", followed by fields separated by FS
             ' (28).
-            If Asc(Mid(Resp, 1, 1)) = 2 And Mid(Resp, 2, 3) = "81." Then 'OK
+            If Asc(Mid(Resp, 1, 1)) = STX And Mid(Resp, 2, 3) = "81." Then 'OK
                 Resp = Mid(Resp, 5)
-                PosGS = InStr(1, Resp, Chr(28))
+                PosGS = InStr(1, Resp, Chr(FS))
                 If PosGS > 1 Then
                     ' Example with fields "X<FS>Y<FS>": Banda becomes "B" & Y & CR & X & CR when Y
                     ' does not start with B or b, otherwise Y & CR & X & CR. A blank first field
@@ -504,7 +504,7 @@ L1:
                 End If
                 If PosGS > 0 Then Resp = Mid(Resp, PosGS + 1)
 
-                PosGS = InStr(1, Resp, Chr(28))
+                PosGS = InStr(1, Resp, Chr(FS))
                 If PosGS > 1 Then
                     If Trim(Mid(Resp, 1, PosGS - 1)) <> "" Then
                         Banda = Mid(Resp, 1, PosGS - 1) & Chr(13) & Banda
@@ -576,10 +576,10 @@ L1:
         NroAtenciones = 1
         ' Step 1 of the PIN read is SI-framed. ACK or EOT lets the PIN request go out; NAK or
         ' silence ends the call with "Error de Comunicacion con PinPad 1".
-        Comando = "080" & Chr(14)
+        Comando = "080" & Chr(SO)
         ' Key commands use SI (15) and SO (14) in place of STX and ETX, with the check over the
         ' payload and SO.
-        Comando = Chr(15) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = Chr(SI) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -589,12 +589,12 @@ L1:
         TimeProc = Timer
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 bOk = True
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 bOk = True
                 Exit Do
             End If
@@ -614,9 +614,9 @@ L1:
         Do
             ' The card number and both messages are separated by FS (28). ClaveTrabajo is followed
             ' directly by "0412N" with no separator.
-            Comando = "Z62." & NroTarjeta & Chr(28) & ClaveTrabajo & "0412N" & Mensaje1 & Chr(28)
-            Comando = Comando & Mensaje2 & Chr(28) & Chr(3)
-            Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+            Comando = "Z62." & NroTarjeta & Chr(FS) & ClaveTrabajo & "0412N" & Mensaje1 & Chr(FS)
+            Comando = Comando & Mensaje2 & Chr(FS) & Chr(ETX)
+            Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
             Call EscribirTextoPuerto(Comando)
 
             Do While SPort.BytesToWrite <> 0
@@ -630,14 +630,14 @@ L1:
                 ' adds one and resends the frame, so the frame is sent at most three times. EOT
                 ' ends the wait only after a resend; on the first send it is ignored and the wait
                 ' runs on to the time-out.
-                If InStr(1, Resp, Chr(6)) > 0 Then
+                If InStr(1, Resp, Chr(ACK)) > 0 Then
                     bOk = True
                     NroAtenciones = 4
                     Exit Do
-                ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+                ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                     NroAtenciones = NroAtenciones + 1
                     Exit Do
-                ElseIf InStr(1, Resp, Chr(4)) > 0 Then  'es cancel desde PC o cancel desde Pinpad
+                ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then  'es cancel desde PC o cancel desde Pinpad
                     If NroAtenciones > 1 Then
                         NroAtenciones = 4
                         Exit Do
@@ -649,7 +649,7 @@ L1:
             If Resp = "" Then Exit Do
             ' A wait that ran out on EOT after the first send, or on stray bytes, counts as a send
             ' too, so the frame still goes out at most three times.
-            If NroAtenciones < 4 And InStr(1, Resp, Chr(21)) = 0 Then NroAtenciones = NroAtenciones + 1
+            If NroAtenciones < 4 And InStr(1, Resp, Chr(NAK)) = 0 Then NroAtenciones = NroAtenciones + 1
         Loop Until NroAtenciones > 3
 
         ' Reaching here without an ACK, whether after resends or silence, is reported as ppError.
@@ -669,9 +669,9 @@ L1:
         Do
             Resp = Resp & LeerTextoPuerto()   'Estará cancelado o disponible.
             If Len(Resp) >= 27 Then
-                PosEt = InStr(1, Resp, Chr(3))
+                PosEt = InStr(1, Resp, Chr(ETX))
                 If PosEt > 0 Then
-                    PosEt = InStr(1, Resp, Chr(2))
+                    PosEt = InStr(1, Resp, Chr(STX))
                     Resp = Mid(Resp, PosEt, 27)
                     ' The PIN reply is cut to exactly 27 characters from STX. Character 27 must
                     ' equal objPPEst.LRC over characters 2 to 26. That is the same span the frame
@@ -680,17 +680,17 @@ L1:
                         ' A good PIN frame is answered with ACK and then EOT. A bad check
                         ' character gets NAK so the pad resends it. The third bad one gets EOT and
                         ' ends the wait.
-                        Call NotificarComando(Chr(6) & Chr(4))
+                        Call NotificarComando(Chr(ACK) & Chr(EOT))
                         bOk = True
                         Exit Do
                     Else
                         Resp = ""
                         NroAtenciones = NroAtenciones + 1
                         If NroAtenciones > 3 Then
-                            Call NotificarComando(Chr(4))
+                            Call NotificarComando(Chr(EOT))
                             Exit Do
                         Else
-                            Call NotificarComando(Chr(21))
+                            Call NotificarComando(Chr(NAK))
                         End If
                     End If
                 Else
@@ -699,7 +699,7 @@ L1:
             Else
                 ' If EOT arrives before 27 characters, the pad cancelled PIN entry. That is
                 ' reported as ppCancel, not as a read error.
-                PosEt = InStr(1, Resp, Chr(4))
+                PosEt = InStr(1, Resp, Chr(EOT))
                 If PosEt > 0 Then
                     Resp = ""
                     nError = PinPadError.ppCancel    'Cancelado por Pinpad usar el codigo 4
@@ -720,7 +720,7 @@ L1:
 
         If bOk And Len(Resp) = 27 Then
             bOk = False
-            If Asc(Mid(Resp, 1, 1)) = 2 And Mid(Resp, 2, 3) = "71." Then 'OK
+            If Asc(Mid(Resp, 1, 1)) = STX And Mid(Resp, 2, 3) = "71." Then 'OK
                 nError = PinPadError.ppAprobado
                 ' Worked layout of the 27 characters: 1 is STX, 2-4 are "71.", 5-9 are skipped,
                 ' 10-25 are the 16-character encrypted PIN returned in NroPIN, and 26 lies inside
@@ -806,8 +806,8 @@ L1:
             Thread.Sleep(50)
         Loop
         '--------------------------------------------------------
-        Comando = "72" & Chr(3)
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "72" & Chr(ETX)
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -816,12 +816,12 @@ L1:
         TimeProc = Timer
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 ' ACK or EOT counts as done. NAK, a time-out or any error returns False.
                 Return True
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 Return True
             End If
             Thread.Sleep(50)
@@ -862,8 +862,8 @@ L1:
         Loop
         '--------------------------------------------------------
 
-        Comando = "Q3" & Chr(3)
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "Q3" & Chr(ETX)
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -873,11 +873,11 @@ L1:
         TimeProc = Timer
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 Return True
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 Return True
             End If
             Thread.Sleep(50)
@@ -921,8 +921,8 @@ L1:
         ' cannot carry over.
         nError = PinPadError.ppNOAprobado
         '--------------------------------------------------------
-        Comando = "Z8NEW AGE DATA" & Chr(3)
-        Comando = Chr(2) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "Z8NEW AGE DATA" & Chr(ETX)
+        Comando = Chr(STX) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -932,12 +932,12 @@ L1:
         TimeProc = Timer
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 nError = PinPadError.ppAprobado
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
@@ -950,8 +950,8 @@ L1:
 
         nError = PinPadError.ppNOAprobado
         '--------------------------------------------------------
-        Comando = "122" & Chr(14)
-        Comando = Chr(15) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "122" & Chr(SO)
+        Comando = Chr(SI) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -961,12 +961,12 @@ L1:
         TimeProc = Timer
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 nError = PinPadError.ppAprobado
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
@@ -1010,8 +1010,8 @@ L1:
         On Error GoTo L1
         If Not AbrirPuerto() Then Exit Function
 
-        Comando = "020" & ClaveMaestra & Chr(14)
-        Comando = Chr(15) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "020" & ClaveMaestra & Chr(SO)
+        Comando = Chr(SI) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -1024,23 +1024,23 @@ L1:
             Resp = Resp & LeerTextoPuerto()
             ' The echo is compared only once ACK, SO and the check character after SO are in the
             ' buffer.
-            If InStr(1, Resp, Chr(6)) > 0 And InStr(1, Resp, Chr(14)) > 0 And InStr(1, Resp, Chr(14)) < Len(Resp) Then
-                PosEt = InStr(1, Resp, Chr(6))
+            If InStr(1, Resp, Chr(ACK)) > 0 And InStr(1, Resp, Chr(SO)) > 0 And InStr(1, Resp, Chr(SO)) < Len(Resp) Then
+                PosEt = InStr(1, Resp, Chr(ACK))
                 Resp = Mid(Resp, PosEt + 1)
                 ' The pad answers the key load with ACK followed by an echo of the whole frame.
                 ' The echo must equal the sent frame exactly before it is confirmed with ACK.
                 If Resp = Comando Then
                     Resp = ""
                     NroAtenciones = 2
-                    Call NotificarComando(Chr(6))
+                    Call NotificarComando(Chr(ACK))
                 Else
                     ' A mismatching echo is refused with EOT and the load fails.
-                    Call NotificarComando(Chr(4))
+                    Call NotificarComando(Chr(EOT))
                     Exit Do
                 End If
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 ' EOT means success only after the echo was confirmed (NroAtenciones = 2). EOT
                 ' before that means the pad refused the load.
                 If NroAtenciones = 1 Then
@@ -1091,8 +1091,8 @@ L1:
 
         ' PosClave is appended as decimal text, so 5 sends "045" and 12 sends "0412". The frame
         ' length depends on the number of digits.
-        Comando = "04" & PosClave & Chr(14)
-        Comando = Chr(15) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "04" & PosClave & Chr(SO)
+        Comando = Chr(SI) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -1105,20 +1105,20 @@ L1:
             ' The key-check reply is SI-framed. Once SO arrives it is acknowledged, and the result
             ' is read from the three characters after SI: "04F" gives ppAprobado, anything else
             ' gives ppNOAprobado.
-            If InStr(1, Resp, Chr(14)) > 0 Then   'este es el ultimo caracter
-                NotificarComando(Chr(6))  'ACK
+            If InStr(1, Resp, Chr(SO)) > 0 Then   'este es el ultimo caracter
+                NotificarComando(Chr(ACK))  'ACK
                 nError = PinPadError.ppNOAprobado
                 Dim PosEt As Integer
-                PosEt = InStr(1, Resp, Chr(15))
+                PosEt = InStr(1, Resp, Chr(SI))
                 If PosEt > 0 Then
                     If Mid(Resp, PosEt + 1, 3) = "04F" Then
                         nError = PinPadError.ppAprobado
                     End If
                 End If
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
@@ -1162,8 +1162,8 @@ L1:
         If Not AbrirPuerto() Then Exit Function
 
         ' Same form as the key check, so 3 sends "083".
-        Comando = "08" & PosClave & Chr(14)
-        Comando = Chr(15) & Comando & Chr(objPPEst.LRC(Comando))
+        Comando = "08" & PosClave & Chr(SO)
+        Comando = Chr(SI) & Comando & Chr(objPPEst.LRC(Comando))
         Call EscribirTextoPuerto(Comando)
 
         Do While SPort.BytesToWrite <> 0
@@ -1173,12 +1173,12 @@ L1:
         TimeProc = Timer
         Do
             Resp = Resp & LeerTextoPuerto()
-            If InStr(1, Resp, Chr(6)) > 0 Then
+            If InStr(1, Resp, Chr(ACK)) > 0 Then
                 nError = PinPadError.ppAprobado
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(21)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Resp, Chr(4)) > 0 Then
+            ElseIf InStr(1, Resp, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)

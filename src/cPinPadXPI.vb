@@ -147,8 +147,8 @@ Public Class cPinPadXPI
         On Error GoTo L1
         If AbrirPuerto() = False Then Exit Function
 
-        Datos = "Z8NEW AGE DATA" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "Z8NEW AGE DATA" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         Call EscribirTextoPuerto(Datos)
         Do Until SPort.BytesToWrite = 0
 
@@ -158,12 +158,12 @@ Public Class cPinPadXPI
         Dim TiempoPP As Single = Timer
         Do
             Datos = Datos & LeerTextoPuerto()
-            If InStr(1, Datos, Chr(&H6)) > 0 Then
+            If InStr(1, Datos, Chr(ACK)) > 0 Then
                 nError = PinPadError.ppAprobado
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H15)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H4)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
@@ -196,12 +196,12 @@ L1:
             If AbrirPuerto() = False Then Exit Function
         End If
 
-        Datos = "S11" & Mid(Msg1, 1, 16) & Chr(&H1C) & Mid(Msg2, 1, 16) & Chr(&H1C) & Mid(Msg3, 1, 16) & Chr(&H1C) & Mid(Msg4, 1, 16) & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "S11" & Mid(Msg1, 1, 16) & Chr(FS) & Mid(Msg2, 1, 16) & Chr(FS) & Mid(Msg3, 1, 16) & Chr(FS) & Mid(Msg4, 1, 16) & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         If ProcesarComando(Datos) = False Then GoTo L2
 
         Datos = ""
-        Dim CmdResp As String = Chr(&H2) & "000"
+        Dim CmdResp As String = Chr(STX) & "000"
         CodResp = ""
         Dim Resp As Boolean = RespuestaComando(CmdResp, 0, 0, TipoLenData.tlNo, 8, 0, 0, TimeOut, CodResp, Datos)
         If Resp = False Then GoTo L2
@@ -245,8 +245,8 @@ L3:
             If AbrirPuerto() = False Then Exit Function
         End If
 
-        Datos = "S14" & Mid(Msg1, 1, 20) & Chr(&H1C) & Mid(Msg2, 1, 20) & Chr(&H1C) & Mid(Msg3, 1, 20) & Chr(&H1C) & Mid(Msg4, 1, 20) & Chr(&H1C) & "99999" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "S14" & Mid(Msg1, 1, 20) & Chr(FS) & Mid(Msg2, 1, 20) & Chr(FS) & Mid(Msg3, 1, 20) & Chr(FS) & Mid(Msg4, 1, 20) & Chr(FS) & "99999" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         If ProcesarComando(Datos) = False Then GoTo L1
         bResp = True
 L0:
@@ -289,14 +289,14 @@ L2:
         End If
 
         nProceso = PinPadProceso.ppComandoBANDA
-        Datos = "S20000" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "S20000" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        Dim CmdResp As String = Chr(&H2)
+        Dim CmdResp As String = Chr(STX)
         CodResp = ""
         bRes = RespuestaComando(CmdResp, 0, 0, TipoLenData.tlNo, 0, 0, 0, TimeOut, CodResp, Datos)
         If bRes = False Then GoTo L1
@@ -340,7 +340,7 @@ L2:
 
         If bBandaControl Or (Not bBandaControl And Len(Trim(Datos)) > 25) Then
             ' Banda con Validacion
-            i = InStr(1, Datos, Chr(&H1C))
+            i = InStr(1, Datos, Chr(FS))
             If i > 1 Then
                 DT = Trim(Mid(Datos, 1, i - 1))
                 If DT <> "" Then
@@ -351,7 +351,7 @@ L2:
                 If i > 0 Then
                     Datos = Mid(Datos, i + 1)
                 End If
-                i = InStr(1, Datos, Chr(&H1C))
+                i = InStr(1, Datos, Chr(FS))
                 If i > 1 Then
                     DT = Trim(Mid(Datos, 1, i - 1))
                     If DT <> "" Then
@@ -362,7 +362,7 @@ L2:
                 If i > 0 Then
                     Datos = Mid(Datos, i + 1)
                 End If
-                i = InStr(1, Datos, Chr(&H1C))
+                i = InStr(1, Datos, Chr(FS))
                 If i > 1 Then
                     DT = Trim(Mid(Datos, 1, i - 1))
                     If DT <> "" Then
@@ -373,7 +373,7 @@ L2:
             End If
         Else
             ' Banda Sin Validacion
-            i = InStr(1, Datos, Chr(&H1C))
+            i = InStr(1, Datos, Chr(FS))
             If i > 0 Then
                 i = InStr(1, Datos, "?")
                 If i > 3 Then
@@ -476,8 +476,8 @@ L2:
         Com = Com & Chr(&HC1) & Chr(1) & Chr(0)
         Com = Com & Chr(&HC1) & Chr(1) & objCadena.HEXtoASCII(33)
         Com = Com & Chr(&HC1) & Chr(0)
-        Datos = Datos & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(Com), 4)) & Com & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = Datos & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(Com), 4)) & Com & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         CmdC30 = Datos
 
         ' Cancelar Antes de Procesar el Comando
@@ -496,7 +496,7 @@ L2:
             If bRes = False Then GoTo L5
 
             Datos = ""
-            Dim CmdResp As String = Chr(&H2) & "C31"
+            Dim CmdResp As String = Chr(STX) & "C31"
             CodRespEMV = ""
             bRes = RespuestaComando(CmdResp, 7, 2, TipoLenData.tlCarToHD, 0, 5, 2, TimeOutEMv, CodRespEMV, Datos)
             If bRes = False Then GoTo L5
@@ -667,13 +667,13 @@ L6:
         bConectado = True
 
         If TagID.TerminalCurrencyCode <> TagID.TransactionCurrencyCode Then
-            Datos = objXPIConfig.MVTUpDateVISAMoneda(TagID.TransactionCurrencyCode) & Chr(&H3)
-            Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+            Datos = objXPIConfig.MVTUpDateVISAMoneda(TagID.TransactionCurrencyCode) & Chr(ETX)
+            Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
             bRes = ProcesarComando(Datos)
             If bRes = False Then GoTo L1
 
             Datos = ""
-            Dim CmdResp As String = Chr(&H2) & "D14"
+            Dim CmdResp As String = Chr(STX) & "D14"
             CodResp = "00"
             bRes = RespuestaComando(CmdResp, 0, 0, TipoLenData.tlNo, 0, 5, 2, TimeOut, CodResp, Datos)
             If bRes = False Then GoTo L1
@@ -694,14 +694,14 @@ L6:
         Com = Com & Chr(&HC1) & Chr(1) & objCadena.HEXtoASCII("00")
         Com = Com & objCadena.HEXtoASCII(Replace("E1 0A 82 9C 9F10 9F33 9F1A 9F37", " ", ""))
 
-        Datos = Datos & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(Com), 4)) & Com & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = Datos & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(Com), 4)) & Com & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        Dim CmdResp2 As String = Chr(&H2) & "C33"
+        Dim CmdResp2 As String = Chr(STX) & "C33"
         CodResp = ""
         bRes = RespuestaComando(CmdResp2, 7, 2, TipoLenData.tlCarToHD, 0, 5, 2, TimeOutEMv, CodResp, Datos)
         If bRes = False Then GoTo L1
@@ -805,13 +805,13 @@ L2:
             If AbrirPuerto() = False Then Exit Function
         End If
 
-        Datos = "C2001" & TagStrID & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "C2001" & TagStrID & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando(Chr(&H2) & "C20", 7, 3, TipoLenData.tlDecx2, 0, 5, 2, TimeOut, "00", Datos)
+        bRes = RespuestaComando(Chr(STX) & "C20", 7, 3, TipoLenData.tlDecx2, 0, 5, 2, TimeOut, "00", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp = "00" Then
@@ -873,14 +873,14 @@ L2:
         Dim LenTag As String = objCadena.HEXtoASCII(Replace(TagStrID, " ", ""))
         LenTag = objCadena.HEXtoASCII("E1") & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(LenTag), 2)) & LenTag
 
-        Datos = Datos & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(LenTag), 4)) & LenTag & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = Datos & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(LenTag), 4)) & LenTag & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando(Chr(&H2) & "C36", 7, 2, TipoLenData.tlCarToHD, 0, 5, 2, TimeOut, "00", Datos)
+        bRes = RespuestaComando(Chr(STX) & "C36", 7, 2, TipoLenData.tlCarToHD, 0, 5, 2, TimeOut, "00", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp = "00" Then
@@ -935,13 +935,13 @@ L2:
             If AbrirPuerto() = False Then Exit Function
         End If
 
-        Datos = "C19" & TagStrID & objCadena.DECToHEX(Len(objCadena.HEXtoASCII(TagStr)), 3) & TagStr & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "C19" & TagStrID & objCadena.DECToHEX(Len(objCadena.HEXtoASCII(TagStr)), 3) & TagStr & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando(Chr(&H2) & "C19", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(STX) & "C19", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp = "00" Then
@@ -990,13 +990,13 @@ L2:
             If AbrirPuerto() = False Then Exit Function
         End If
 
-        Datos = "C2101" & TagStrID & objCadena.DECToHEX(Len(objCadena.HEXtoASCII(TagStr)), 3) & TagStr & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "C2101" & TagStrID & objCadena.DECToHEX(Len(objCadena.HEXtoASCII(TagStr)), 3) & TagStr & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando(Chr(&H2) & "C21", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(STX) & "C21", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp = "00" Then
@@ -1045,13 +1045,13 @@ L2:
             If AbrirPuerto() = False Then Exit Function
         End If
 
-        Datos = "C25" & ScriptID & "1" & objCadena.DECToHEX(Len(ScriptData), 0) & ScriptData & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "C25" & ScriptID & "1" & objCadena.DECToHEX(Len(ScriptData), 0) & ScriptData & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        bRes = RespuestaComando(Chr(&H2) & "C25", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(STX) & "C25", 0, 0, 0, 8, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 2)
             If CodResp <> "00" Then
@@ -1130,14 +1130,14 @@ L2:
 
         Com = "E1" & objCadena.DECToHEX(Len(objCadena.HEXtoASCII(Com)), 2) & Com
         Datos = objCadena.HEXtoASCII(ComPar) & objCadena.HEXtoASCII(Com)
-        Datos = "C34" & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(Datos), 4)) & Datos & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "C34" & objCadena.HEXtoASCII(objCadena.DECToHEX(Len(Datos), 4)) & Datos & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        Dim CmdResp As String = Chr(&H2) & "C34"
+        Dim CmdResp As String = Chr(STX) & "C34"
         CodRespEMV = ""
         bRes = RespuestaComando(CmdResp, 7, 2, TipoLenData.tlCarToHD, 0, 5, 2, TimeOutEMv, CodRespEMV, Datos)
         If bRes Then
@@ -1246,14 +1246,14 @@ L2:
             If AbrirPuerto() = False Then Exit Function
         End If
 
-        Datos = "I02" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "I02" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         Cancelar = False
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L0
 
         Datos = ""
-        bRes = RespuestaComando(Chr(&H2) & "I02", 0, 0, 0, 7, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(STX) & "I02", 0, 0, 0, 7, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 1)
             bRes = CodResp = "0"
@@ -1289,14 +1289,14 @@ L1:
         End If
 
 
-        Datos = "I050" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "I050" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L0
 
         Datos = ""
-        bRes = RespuestaComando(Chr(&H2) & "I05", 0, 0, 0, 7, 0, 0, TimeOut, "", Datos)
+        bRes = RespuestaComando(Chr(STX) & "I05", 0, 0, 0, 7, 0, 0, TimeOut, "", Datos)
         If bRes Then
             CodResp = Mid(Datos, 5, 1)
             bRes = CodResp = "1"
@@ -1334,23 +1334,23 @@ L1:
         If AbrirPuerto() = False Then Exit Function
         bConectado = True
 
-        Datos = "18" & Chr(&HE)
-        Datos = Chr(&HF) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "18" & Chr(SO)
+        Datos = Chr(SI) & Datos & Chr(objPPEst.LRC(Datos))
 
-        Datos = "90123456789101112101234567891011121314" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "90123456789101112101234567891011121314" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
-        Datos = "S67014580552701005852" & Chr(&H1C) & "0" & Chr(&H1C) & "120" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "S67014580552701005852" & Chr(FS) & "0" & Chr(FS) & "120" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
-        Datos = "S6801" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "S6801" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        Dim CmdResp As String = Chr(&H2)
+        Dim CmdResp As String = Chr(STX)
         CodResp = ""
         bRes = RespuestaComando(CmdResp, 0, 0, TipoLenData.tlNo, 0, 0, 0, TimeOut, CodResp, Datos)
         If bRes = False Then GoTo L1
@@ -1409,13 +1409,13 @@ L2:
         If AbrirPuerto() = False Then Exit Function
 
         If Trim(ClaveTrabajo) = "" Then
-            Datos = "S95" & Chr(&H3)
-            Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+            Datos = "S95" & Chr(ETX)
+            Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
             bRes = ProcesarComando(Datos)
             If bRes = False Then GoTo L1
 
             Datos = ""
-            Dim CmdResp As String = Chr(&H2)
+            Dim CmdResp As String = Chr(STX)
             CodResp = "00"
             bRes = RespuestaComando(CmdResp, 0, 0, TipoLenData.tlNo, 95, 2, 2, TimeOut, CodResp, Datos)
             If bRes = False Then GoTo L1
@@ -1429,16 +1429,16 @@ L2:
             End If
         End If
 
-        Datos = "Z62." & NroTarjeta & Chr(&H1C) & Trim(ClaveTrabajo) & "0412N" & Mensaje1 & Chr(&H1C)
-        Datos = Datos & Mensaje2 & Chr(&H1C) & "Procesando" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "Z62." & NroTarjeta & Chr(FS) & Trim(ClaveTrabajo) & "0412N" & Mensaje1 & Chr(FS)
+        Datos = Datos & Mensaje2 & Chr(FS) & "Procesando" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
         nProceso = PinPadProceso.ppComandoPIN
         bRes = ProcesarComando(Datos)
         If bRes = False Then GoTo L1
 
         Datos = ""
-        Dim CmdResp2 As String = Chr(2) & "71"
+        Dim CmdResp2 As String = Chr(STX) & "71"
         CodResp = ""
         bRes = RespuestaComando(CmdResp2, 0, 0, TipoLenData.tlNo, 0, 0, 0, TimeOut, CodResp, Datos)
         If bRes Then
@@ -1446,7 +1446,7 @@ L2:
             If bRes Then
 
                 bRes = False
-                If Asc(Mid(Datos, 1, 1)) = 2 And Mid(Datos, 2, 2) = "71" Then
+                If Asc(Mid(Datos, 1, 1)) = STX And Mid(Datos, 2, 2) = "71" Then
                     If Trim(ClaveTrabajo) = "" Then
                         KeySerialNumber = "F" & Mid(Datos, 5, 15)
                         NroPIN = Mid(Datos, 20, 16)
@@ -1529,36 +1529,36 @@ L2:
         Dim bRes As Boolean
         On Error GoTo L1
 
-        Com = objXPIConfig.ESTUpDate & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = objXPIConfig.ESTUpDate & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
 
-        Com = objXPIConfig.MVTUpDate & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = objXPIConfig.MVTUpDate & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
 
-        Com = objXPIConfig.EESTCreate & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = objXPIConfig.EESTCreate & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
 
-        Com = objXPIConfig.EESTUpDate & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = objXPIConfig.EESTUpDate & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
 
-        Com = objXPIConfig.EMVTCreate & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = objXPIConfig.EMVTCreate & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
 
-        Com = objXPIConfig.EMVTUpDate & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = objXPIConfig.EMVTUpDate & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
 
-        Com = objXPIConfig.CardReaderInitialize & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = objXPIConfig.CardReaderInitialize & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
 
-        Com = objXPIConfig.EMVAdditionalInfo & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = objXPIConfig.EMVAdditionalInfo & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
 
         Com = objCadena.HEXtoASCII(Replace("KEY_BLOCK_1_HEX_PLACEHOLDER", " ", ""))
-        Com = Com & Chr(&H3)
+        Com = Com & Chr(ETX)
         Com = objCadena.HEXtoASCII(Replace("KEY_BLOCK_2_HEX_PLACEHOLDER", " ", ""))
-        Com = Com & Chr(&H3)
+        Com = Com & Chr(ETX)
 
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
         Exit Sub
 L0:
         If bRes Then
@@ -1627,20 +1627,20 @@ L1:
             Do
                 StrResp = StrResp & LeerTextoPuerto()
 
-                If InStr(1, StrResp, Chr(&H6)) > 0 Then
+                If InStr(1, StrResp, Chr(ACK)) > 0 Then
                     bMsg = True
                     Exit Do
 
-                ElseIf InStr(1, StrResp, Chr(&HF)) > 0 Then
+                ElseIf InStr(1, StrResp, Chr(SI)) > 0 Then
                     bMsg = True
                     Exit Do
 
-                ElseIf InStr(1, StrResp, Chr(&H15)) > 0 Then
+                ElseIf InStr(1, StrResp, Chr(NAK)) > 0 Then
                     sErrorEnvio = "ERROR en Formato Mensaje"
                     pError = PinPadError.ppError
                     Exit Do
 
-                ElseIf InStr(1, StrResp, Chr(&H4)) > 0 Then
+                ElseIf InStr(1, StrResp, Chr(EOT)) > 0 Then
                     sError = "Operacion Cancelada por el Usuario"
                     nError = PinPadError.ppCancel
                     bMsg = True
@@ -1767,7 +1767,7 @@ L1:
                             Respuesta = Mid(Respuesta, j)
                             j = 1
                             For i = 2 To Len(Respuesta)
-                                If Mid(Respuesta, i, 1) = Chr(&H2) Then
+                                If Mid(Respuesta, i, 1) = Chr(STX) Then
                                     j = j + 1
                                 Else
                                     Exit For
@@ -1791,13 +1791,13 @@ L1:
                                     If PosCodResp > 0 And StrCodResp <> "" Then
                                         CodResp = Mid(Respuesta, PosCodResp, LenCodResp)
                                         If CodResp <> StrCodResp Then
-                                            Call NotificarComando(Chr(&H6))
+                                            Call NotificarComando(Chr(ACK))
                                             bCabeza = True
                                             Exit Do
                                         End If
                                     End If
                                 Else
-                                    K = InStr(1, Respuesta, Chr(&H3))
+                                    K = InStr(1, Respuesta, Chr(ETX))
                                     If K > 0 Then
                                         LenStr = K + 1
                                         bLen = True
@@ -1806,7 +1806,7 @@ L1:
                             End If
                         End If
                     Else
-                        If InStr(1, Respuesta, Chr(&H4)) > 0 Then
+                        If InStr(1, Respuesta, Chr(EOT)) > 0 Then
                             sError = "Operacion Cancelada por le Usuario"
                             nError = PinPadError.ppCancel
                             Exit Do
@@ -1842,7 +1842,7 @@ L1:
                     LRC = Mid(Respuesta, 2, Len(Respuesta) - 2)
                     LRC = Chr(objPPEst.LRC(LRC))
                     If LRC = Mid(Respuesta, Len(Respuesta), 1) Then
-                        Call NotificarComando(Chr(&H6))
+                        Call NotificarComando(Chr(ACK))
 
                         StrRespuesta = Respuesta
                         bResp = bCabeza
@@ -1853,10 +1853,10 @@ L1:
                     If Intento > 3 Then
                         sError = "ERROR al Recuperar Datos de PinPad - ReIntente"
                         nError = PinPadError.ppNOAprobado
-                        Call NotificarComando(Chr(&H4))
+                        Call NotificarComando(Chr(EOT))
                         Exit Do
                     Else
-                        Call NotificarComando(Chr(&H15))
+                        Call NotificarComando(Chr(NAK))
                     End If
                 Else
                     StrRespuesta = Respuesta
@@ -1878,8 +1878,8 @@ L1:
 
         System.Threading.Thread.Sleep(100)
 
-        Com = "S0020" & Chr(&H3)
-        Com = Chr(&H2) & Com & Chr(objPPEst.LRC(Com))
+        Com = "S0020" & Chr(ETX)
+        Com = Chr(STX) & Com & Chr(objPPEst.LRC(Com))
         Cancelar = False
         CancelarSESION = ProcesarComando(Com)
 
@@ -1901,8 +1901,8 @@ L1:
             System.Threading.Thread.Sleep(50)
         Loop
 
-        Datos = "Q3" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "Q3" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
 
         Call EscribirTextoPuerto(Datos)
 
@@ -1914,12 +1914,12 @@ L1:
 
         Do
             Datos = Datos & LeerTextoPuerto()
-            If InStr(1, Datos, Chr(&H6)) > 0 Then
+            If InStr(1, Datos, Chr(ACK)) > 0 Then
                 ' acceso Confirmado OK
                 Return True
-            ElseIf InStr(1, Datos, Chr(&H15)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(NAK)) > 0 Then
                 Return False
-            ElseIf InStr(1, Datos, Chr(&H4)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(EOT)) > 0 Then
                 Return True
             End If
             System.Threading.Thread.Sleep(50)
@@ -1951,8 +1951,8 @@ L1:
 
         nError = PinPadError.ppNOAprobado
 
-        Datos = "Z8NEW AGE DATA" & Chr(&H3)
-        Datos = Chr(&H2) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "Z8NEW AGE DATA" & Chr(ETX)
+        Datos = Chr(STX) & Datos & Chr(objPPEst.LRC(Datos))
         Call EscribirTextoPuerto(Datos)
         Do Until SPort.BytesToWrite = 0
             System.Threading.Thread.Sleep(50)
@@ -1962,12 +1962,12 @@ L1:
         Dim TiempoPP As Single = Timer
         Do
             Datos = Datos & LeerTextoPuerto()
-            If InStr(1, Datos, Chr(&H6)) > 0 Then
+            If InStr(1, Datos, Chr(ACK)) > 0 Then
                 nError = PinPadError.ppAprobado
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H15)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H4)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
@@ -1980,8 +1980,8 @@ L1:
 
         nError = PinPadError.ppNOAprobado
 
-        Datos = "122" & Chr(&HE)
-        Datos = Chr(&HF) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "122" & Chr(SO)
+        Datos = Chr(SI) & Datos & Chr(objPPEst.LRC(Datos))
         Call EscribirTextoPuerto(Datos)
         Do Until SPort.BytesToWrite = 0
             System.Threading.Thread.Sleep(50)
@@ -1991,12 +1991,12 @@ L1:
         TiempoPP = Timer
         Do
             Datos = Datos & LeerTextoPuerto()
-            If InStr(1, Datos, Chr(&H6)) > 0 Then
+            If InStr(1, Datos, Chr(ACK)) > 0 Then
                 nError = PinPadError.ppAprobado
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H15)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H4)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
@@ -2027,8 +2027,8 @@ L1:
 
         If AbrirPuerto() = False Then Exit Function
 
-        Datos = "020" & ClaveMaestra & Chr(&HE)
-        Datos = Chr(&HF) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "020" & ClaveMaestra & Chr(SO)
+        Datos = Chr(SI) & Datos & Chr(objPPEst.LRC(Datos))
         CadenaEliminar = Datos
         Call EscribirTextoPuerto(Datos)
         Do Until SPort.BytesToWrite = 0
@@ -2041,22 +2041,22 @@ L1:
         NroAtenciones = 1
         Do
             Datos = Datos & LeerTextoPuerto()
-            If InStr(1, Datos, Chr(&H6)) > 0 And InStr(1, Datos, Chr(&HE)) > 0 And InStr(1, Datos, Chr(&HE)) < Len(Datos) Then
+            If InStr(1, Datos, Chr(ACK)) > 0 And InStr(1, Datos, Chr(SO)) > 0 And InStr(1, Datos, Chr(SO)) < Len(Datos) Then
                 ' se Elimina Chra PrACK y el Comando del Buffer
-                PosEt = InStr(1, Datos, Chr(&H6))
+                PosEt = InStr(1, Datos, Chr(ACK))
                 Datos = Mid(Datos, PosEt + 1)
                 If Datos = CadenaEliminar Then
                     Datos = ""
                     NroAtenciones = 2
-                    Call NotificarComando(Chr(&H6))
+                    Call NotificarComando(Chr(ACK))
                 Else
-                    Call NotificarComando(Chr(&H4))
+                    Call NotificarComando(Chr(EOT))
                     Exit Do
                 End If
 
-            ElseIf InStr(1, Datos, Chr(&H15)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H4)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(EOT)) > 0 Then
                 If NroAtenciones = 1 Then Exit Do
                 ' Comando se Ejecuto Correctamente 
                 nError = PinPadError.ppAprobado
@@ -2089,8 +2089,8 @@ L1:
         On Error GoTo L1
 
         If AbrirPuerto() = False Then Exit Function
-        Datos = "04" & PosClave & Chr(&HE)
-        Datos = Chr(&HF) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "04" & PosClave & Chr(SO)
+        Datos = Chr(SI) & Datos & Chr(objPPEst.LRC(Datos))
         Call EscribirTextoPuerto(Datos)
         Do Until SPort.BytesToWrite = 0
             System.Threading.Thread.Sleep(50)
@@ -2100,10 +2100,10 @@ L1:
         Dim TiempoPP As Single = Timer
         Do
             Datos = Datos & LeerTextoPuerto()
-            If InStr(1, Datos, Chr(&HE)) > 0 Then
-                Call NotificarComando(Chr(&H6))
+            If InStr(1, Datos, Chr(SO)) > 0 Then
+                Call NotificarComando(Chr(ACK))
                 nError = PinPadError.ppNOAprobado
-                PosEt = InStr(1, Datos, Chr(&HF))
+                PosEt = InStr(1, Datos, Chr(SI))
                 If PosEt > 0 Then
                     If Mid(Datos, PosEt + 1, 3) = "04F" Then
                         ' Existe Clave Maestra
@@ -2111,9 +2111,9 @@ L1:
                     End If
                 End If
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H15)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H4)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
@@ -2145,8 +2145,8 @@ L1:
 
         If AbrirPuerto() = False Then Exit Function
 
-        Datos = "08" & PosClave & Chr(&HE)
-        Datos = Chr(&HF) & Datos & Chr(objPPEst.LRC(Datos))
+        Datos = "08" & PosClave & Chr(SO)
+        Datos = Chr(SI) & Datos & Chr(objPPEst.LRC(Datos))
         Call EscribirTextoPuerto(Datos)
         Do Until SPort.BytesToWrite = 0
             System.Threading.Thread.Sleep(50)
@@ -2156,12 +2156,12 @@ L1:
         Dim TiempoPP As Single = Timer
         Do
             Datos = Datos & LeerTextoPuerto()
-            If InStr(1, Datos, Chr(&H6)) > 0 Then
+            If InStr(1, Datos, Chr(ACK)) > 0 Then
                 nError = PinPadError.ppAprobado
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H15)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(NAK)) > 0 Then
                 Exit Do
-            ElseIf InStr(1, Datos, Chr(&H4)) > 0 Then
+            ElseIf InStr(1, Datos, Chr(EOT)) > 0 Then
                 Exit Do
             End If
             Thread.Sleep(50)
